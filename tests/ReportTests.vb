@@ -3,6 +3,7 @@ Imports BakeryReport
 
 ' Runs Report against the MariaDB that start-db.sh starts; each test puts in its own sales rows.
 Public Class ReportTests
+    Implements IDisposable
 
     Private ReadOnly objCnn As MySqlConnection
 
@@ -19,6 +20,10 @@ Public Class ReportTests
         Exec("INSERT INTO Products VALUES (1000, 100), (1001, 101)")
         Exec("INSERT INTO ProductNewGroup VALUES (2, 'BK', 1)")
         Exec("INSERT INTO ProductNewGroupMapping VALUES (2, 'C01'), (2, 'C02')")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        objCnn.Close()
     End Sub
 
     Private Sub Exec(ByVal sql As String, ByVal ParamArray values() As Object)
