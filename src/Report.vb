@@ -66,28 +66,28 @@ Public Class Report
         'sale report
         strsql = "select a.TransactionID,a.ComputerID,b.VATType,NoCustomer,SUM(c.SalePrice) AS TotalExcludePrice FROM OrderTransaction" & CopySaleDetailTable & " a, OrderDetail" & CopySaleDetailTable & " b, OrderDiscountDetail" & CopySaleDetailTable & " c WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,-6) AND b.OrderStatusID IN (1,5) " & WhereClause & " GROUP BY a.TransactionID,a.ComputerID,b.VATType,NoCustomer"
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
-        objDB.sqlExecute("create table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReport", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
 
         objDB.sqlExecute("insert into DummySaleReport " & strsql, objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyServiceCharge", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyServiceCharge", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
 
 
         strsql = "select a.transactionid,a.computerid,b.OrderDetailID,b.HasServiceCharge,IF(b.OrderStatusID = 1,c.TotalRetailPrice,0) AS SalePriceBeforeVAT  FROM ordertransaction" & CopySaleDetailTable & " a, orderdetail" & CopySaleDetailTable & " b , orderdiscountdetail" & CopySaleDetailTable & " c WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,-6) AND b.OrderStatusID IN (1,5) AND a.TransactionStatusID=2 " & orderWhereClause
 
-        objDB.sqlExecute("create table DummySaleBeforeVAT (TransactionID int, ComputerID int, OrderDetailID int, HasServiceCharge int, SaleBeforeVAT decimal(18,6))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleBeforeVAT (TransactionID int, ComputerID int, OrderDetailID int, HasServiceCharge int, SaleBeforeVAT decimal(18,6))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummySaleBeforeVAT ADD PRIMARY KEY (TransactionID,ComputerID,OrderDetailID)", objCnn)
         objDB.sqlExecute("insert into DummySaleBeforeVAT " & strsql, objCnn)
 
         strsql = "select transactionid,computerid,sum(SaleBeforeVAT) as TotalSaleBeforeVAT from DummySaleBeforeVAT WHERE HasServiceCharge=1 GROUP BY TransactionID,ComputerID"
-        objDB.sqlExecute("create table DummyServiceCharge (TransactionID int, ComputerID int, TotalSaleBeforeVAT decimal(18,6))", objCnn)
+        objDB.sqlExecute("create temporary table DummyServiceCharge (TransactionID int, ComputerID int, TotalSaleBeforeVAT decimal(18,6))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyServiceCharge ADD PRIMARY KEY (TransactionID,ComputerID)", objCnn)
         objDB.sqlExecute("insert into DummyServiceCharge " & strsql, objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyBakeryDept", objCnn)
-        objDB.sqlExecute("create table DummyBakeryDept (BakeryDeptCode varchar(50), BakeryDeptName varchar(100), BakeryDeptPrice varchar(50))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyBakeryDept", objCnn)
+        objDB.sqlExecute("create temporary table DummyBakeryDept (BakeryDeptCode varchar(50), BakeryDeptName varchar(100), BakeryDeptPrice varchar(50))", objCnn)
 
         strsql = "select pd.ProductDeptCode,pd.ProductDeptName,TRIM(Replace(ProductDeptName,'BAKERY','')) AS BakeryDeptPrice  from ProductGroup pg, ProductDept pd where pg.ProductGroupID=pd.ProductGroupID AND pg.ProductLevelID=2 AND pd.ProductDeptCode LIKE '%C%'"
 
@@ -103,11 +103,11 @@ Public Class Report
         End If
         Reports = objDB.List(strsql, objCnn)
 
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyServiceCharge", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyServiceCharge", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReport", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyNoVAT", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyBakeryDept", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyBakeryDept", objCnn)
 
         outputString = ""
         grandTotal = 0
@@ -140,7 +140,7 @@ Public Class Report
         Dim grandSumExcludeService As Double = 0
         Dim grandSumProductExcludeVAT As Double = 0
         Dim TotalSale As Double = 0
-        Dim SumSaleAmount As Integer
+        Dim SumSaleAmount As Double
 
         Dim sumModifyDisc As Double
         Dim ProductSaleAmount As Double

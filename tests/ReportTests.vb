@@ -41,9 +41,9 @@ Public Class ReportTests
         Exec("INSERT INTO OrderDiscountDetail" & copy & " (TransactionID, ComputerID, OrderDetailID, TotalRetailPrice, TotalPrice, SalePrice) VALUES (@p0, 1, @p1, @p2, @p2, @p2)", transactionID, orderDetailID, price)
     End Sub
 
-    Private Function SaleReport(ByVal AllShopSum As Boolean, ByVal ShopID As Integer, Optional ByVal TransactionID As Integer = 0) As DataTable
+    Private Function SaleReport(ByVal AllShopSum As Boolean, ByVal ShopID As Integer, Optional ByVal TransactionID As Integer = 0, Optional ByVal cnn As MySqlConnection = Nothing) As DataTable
         Dim outputString As String = "", grandTotal As Double, VATTotal As Double, GraphData As DataSet = Nothing
-        Return New Report().SaleReportBakeryGroup(AllShopSum, 1, outputString, grandTotal, VATTotal, GraphData, "'2026-12-01'", "'2026-12-02'", ShopID, TransactionID, If(TransactionID > 0, 1, 0), objCnn)
+        Return New Report().SaleReportBakeryGroup(AllShopSum, 1, outputString, grandTotal, VATTotal, GraphData, "'2026-12-01'", "'2026-12-02'", ShopID, TransactionID, If(TransactionID > 0, 1, 0), If(cnn, objCnn))
     End Function
 
     Private Function Output(ByVal dtTable As DataTable) As String
@@ -134,6 +134,24 @@ Public Class ReportTests
 
         Assert.Equal(1, dtTable.Rows.Count)
         Assert.Equal(3D, CDec(dtTable.Rows(0).Item("Amount")))
+    End Sub
+
+    <Fact>
+    Sub TwoUsersRunningTheReportAtOnceEachGetTheirOwnShop()
+        AddLine(1, 1, "2026-12-01 09:00", 1, 1000, 2, 50)
+        AddLine(2, 2, "2026-12-01 10:00", 1, 1000, 3, 75)
+
+        Dim user As Action(Of Integer) = Sub(shopID)
+            Using cnn As MySqlConnection = objCnn.Clone()
+                cnn.Open()
+                For i As Integer = 1 To 20
+                    Dim dtTable As DataTable = SaleReport(False, shopID, cnn:=cnn)
+                    Assert.Equal(1, dtTable.Rows.Count)
+                    Assert.Equal(shopID + 1D, CDec(dtTable.Rows(0).Item("Amount")))
+                Next
+            End Using
+        End Sub
+        Task.WaitAll(Task.Run(Sub() user(1)), Task.Run(Sub() user(2)))
     End Sub
 
     <Fact>
